@@ -585,6 +585,7 @@ Friend Class GMEncodeCancel
         Dim encodePC As New GSDControl.GACSkiPointCredit
         Dim encodeMC As New GSDControl.GACSkiMultiCredit
         Dim encodeSEC As New GSDControl.GACSkiSectionCredit
+        Dim encodeFT As New GSDControl.GACSkiFreetimeCredit
 
 #End Region
 
@@ -597,6 +598,10 @@ Friend Class GMEncodeCancel
                 ok = encodeHC.Find(controlData.ACSkiValidity.SDInternalRef)
                 ' create bm_mask14
                 Create_bm_mask14(encode_code, encodeHC, controlData.ACSkiValidity)
+
+            Case GSDControl.GDeclaration.ELawControl.FreetimeControlLimited '25
+                ok = encodeFT.Find(controlData.ACSkiValidity.SDInternalRef)
+                Create_bm_mask25(encode_code, encodeFT, controlData.ACSkiValidity, controlData.ACSkiTicket)
 
             Case GSDControl.GDeclaration.ELawControl.eHTCompleteCredit ' 50
 

@@ -50,6 +50,8 @@ Namespace GKDLibCS.Coding.Ski
         Public TimeValue As Byte
         Public Graduation As Byte
         Public Vip As Byte
+        Public ExpiryDate As Date
+        Public Deposit As Boolean
     End Class
 
     Public Class bm_mask14
@@ -211,10 +213,12 @@ Namespace GKDLibCS.Coding.Ski
                 Dim year As Integer = r.ReadUInt16(), month As Integer = r.ReadByte(), day As Integer = r.ReadByte()
                 Dim flags As Byte = r.ReadByte()
                 r.ReadByte()
-                IsDepot = (flags And 1) <> 0
+                bm.Deposit = (flags And 1) <> 0
+                IsDepot = bm.Deposit
                 OpenBitmapV3 = (flags And 2) <> 0
                 Try
-                    ExpirationDate = New Date(year, month, day)
+                    bm.ExpiryDate = New Date(year, month, day)
+                    ExpirationDate = bm.ExpiryDate
                 Catch ex As ArgumentOutOfRangeException
                     Status = DecodeStatus.UnknownFixData
                     Return
@@ -263,22 +267,21 @@ Namespace GKDLibCS.Coding.Ski
         Public bm53 As New bm_mask53
         Public bm54 As New bm_mask54
         Public mm54 As sd_mask54_area() = New sd_mask54_area(4) {}
-        Public ExpirationDate As Date
-        Public IsDepot As Boolean
         Public OpenBitmapV3 As Boolean
 
         Public Sub SetExpirationDate(ByVal Expiry As Date, ByVal Deposit As Boolean)
-            ExpirationDate = Expiry
-            IsDepot = Deposit
+            bm.ExpiryDate = Expiry
+            bm.Deposit = Deposit
         End Sub
 
         Public Sub UpdateMask54RawData()
             bm54.RawData = CodeMask54.Encode(mm54)
         End Sub
 
-        ''' <summary>Takes over the card's usage state; with KeepOriginalCode also its ticket (cash desk, number, left, right).</summary>
+        ''' <summary>Takes over the card's usage state and expiry; with KeepOriginalCode also its ticket (cash desk, number, left, right).</summary>
         Public Sub CopyFromExistingLayer(ByVal Existing As bm_skidata, ByVal KeepOriginalCode As Boolean)
             With bm
+                .ExpiryDate = Existing.ExpiryDate : .Deposit = Existing.Deposit
                 .Transaction = Existing.Transaction : .PsLsBits = Existing.PsLsBits : .Position = Existing.Position
                 .BTMonth = Existing.BTMonth : .BTDay = Existing.BTDay : .BTHour = Existing.BTHour : .BTMinute = Existing.BTMinute
                 .CompanyOffset = Existing.CompanyOffset : .UseCounter = Existing.UseCounter
@@ -299,8 +302,8 @@ Namespace GKDLibCS.Coding.Ski
                     w.Write(.CompanyOffset) : w.Write(.UseCounter)
                     w.Write(.TimeType) : w.Write(.TimeValue) : w.Write(.Graduation) : w.Write(.Vip)
                 End With
-                w.Write(CUShort(ExpirationDate.Year)) : w.Write(CByte(ExpirationDate.Month)) : w.Write(CByte(ExpirationDate.Day))
-                w.Write(CByte(If(IsDepot, 1, 0) Or If(OpenBitmapV3, 2, 0)))
+                w.Write(CUShort(bm.ExpiryDate.Year)) : w.Write(CByte(bm.ExpiryDate.Month)) : w.Write(CByte(bm.ExpiryDate.Day))
+                w.Write(CByte(If(bm.Deposit, 1, 0) Or If(OpenBitmapV3, 2, 0)))
                 w.Write(CByte(0))
                 Select Case bm.MaskNumber
                     Case 14 : w.Write(bm14.HoursAccount)
@@ -336,8 +339,8 @@ Namespace GKDLibCS.Coding.Ski
 
         Public Sub UpdateLayer(ByVal l As RFLayer)
             l.Data = ToBytes()
-            l.ExpiryDate = ExpirationDate
-            l.Deposit = IsDepot
+            l.ExpiryDate = bm.ExpiryDate
+            l.Deposit = bm.Deposit
             l.LayerAction = LayerActionEnum.Update
         End Sub
     End Class

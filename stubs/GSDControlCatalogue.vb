@@ -74,17 +74,18 @@ Namespace GSDControl
             Return answer
         End Function
 
-        ''' <summary>The ticket of the issuer's domain whose validity has the left code and whose customer type has the right code.</summary>
+        ''' <summary>The ticket of the issuer's domain whose validity has the left code and whose customer type has the right code;
+        ''' Domain is the validity's domain.</summary>
         Public Function FindTicketByLeftRightCode(ByVal Issuer As Integer, ByVal LeftCode As Integer, ByVal RightCode As Integer, ByRef CustomerType As GACSkiCustomerType, ByRef Validity As GACSkiValidity, ByRef Ticket As GACSkiTicket, ByRef Domain As GACSkiDomain) As Boolean
-            Dim rs As GMDBResultSet = GGSD370.Query("SELECT t.SDInternalRef AS t, v.SDInternalRef AS v, c.SDInternalRef AS c, d.SDDomainCode AS d FROM GACSkiTicket t, GACSkiValidity v, GACSkiCustomerType c, GACSkiDomain d " &
+            Dim rs As GMDBResultSet = GGSD370.Query("SELECT t.SDInternalRef AS t, v.SDInternalRef AS v, c.SDInternalRef AS c, v.SDDomainCode AS d FROM GACSkiTicket t, GACSkiValidity v, GACSkiCustomerType c, GACSkiDomain d " &
                 "WHERE t.ACSkiValidity_SDInternalRef=v.SDInternalRef AND t.ACSkiCustomerType_SDInternalRef=c.SDInternalRef AND t.SDEmiterDomain=d.SDDomainCode AND d.SDCompanyID=@p0 AND v.SDLeftCode=@p1 AND c.SDRightCode=@p2 ORDER BY t.SDInternalRef", Issuer, LeftCode, RightCode)
             If rs Is Nothing OrElse rs.EOF Then Return False
             Return LoadTicket(rs, CustomerType, Validity, Ticket, Domain)
         End Function
 
-        ''' <summary>The ticket whose OCC TicketId (DepotTicketId when delayed) is given.</summary>
+        ''' <summary>The ticket whose OCC TicketId (DepotTicketId when delayed) is given; Domain is the validity's domain.</summary>
         Public Function FindOccTicket(ByVal TicketId As Integer, ByVal Delayed As Boolean, ByRef CustomerType As GACSkiCustomerType, ByRef Validity As GACSkiValidity, ByRef Ticket As GACSkiTicket, ByRef Domain As GACSkiDomain) As Boolean
-            Dim rs As GMDBResultSet = GGSD370.Query("SELECT t.SDInternalRef AS t, t.ACSkiValidity_SDInternalRef AS v, t.ACSkiCustomerType_SDInternalRef AS c, t.SDEmiterDomain AS d FROM GACSkiTicket t WHERE " &
+            Dim rs As GMDBResultSet = GGSD370.Query("SELECT t.SDInternalRef AS t, v.SDInternalRef AS v, t.ACSkiCustomerType_SDInternalRef AS c, v.SDDomainCode AS d FROM GACSkiTicket t, GACSkiValidity v WHERE t.ACSkiValidity_SDInternalRef=v.SDInternalRef AND " &
                 If(Delayed, "t.DepotTicketId", "t.TicketId") & "=@p0 ORDER BY t.SDInternalRef", TicketId)
             If rs Is Nothing OrElse rs.EOF Then Return False
             Return LoadTicket(rs, CustomerType, Validity, Ticket, Domain)

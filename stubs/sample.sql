@@ -34,7 +34,7 @@ INSERT INTO GACSkiPointCredit VALUES (105, 2, 30, 100), (110, 2, 1, 50);
 INSERT INTO GACSkiSectionCredit VALUES (106, 2, 1, '10,5,0,0,0,0,0', '1,2,0,0,0,0,0');
 INSERT INTO GACSkiSection VALUES (1, 'Glacier'), (2, 'Summit');
 INSERT INTO GACSkiMultiCredit VALUES (107, 2, 6, '11,12,0,0,0', '5,5,0,0,0', '20,10,0,0,0', '6,2,0,0,0', '6,2,0,0,0', 0, 0),
-  (112, 2, 2, '11,0,0,0,0', '5,0,0,0,0', '20,0,0,0,0', '2,0,0,0,0', '2,0,0,0,0', 0, 0);
+  (112, 2, 2, '11,0,0,0,0', '5,0,0,0,0', '2,0,0,0,0', '2,0,0,0,0', '2,0,0,0,0', 0, 0);
 -- tickets (emitter domain 10): GCodeType 0 simple, 1 extension; OCC ids
 INSERT INTO GACSkiTicket VALUES (201, 101, 1, 10, 0, NULL, NULL, NULL), (202, 102, 1, 10, 0, NULL, NULL, NULL), (203, 103, 1, 10, 0, NULL, NULL, NULL),
   (204, 104, 1, 10, 0, NULL, NULL, NULL), (205, 105, 1, 10, 0, NULL, NULL, NULL), (206, 106, 1, 10, 0, NULL, NULL, NULL),
