@@ -102,16 +102,46 @@ Namespace GData
             Return t
         End Function
 
+        ''' <summary>The reload tickets offered for this ticket in a price group at a cash desk model (table G7ReloadTicket); Nothing when none.</summary>
         Public Function GetReloadTicketsSki370(ByVal PriceGroup As GPriceGroup, ByVal CashDeskModelCode As String) As GItemList
-            Throw New NotImplementedException()
+            Dim rs As GMDBResultSet = GSDControl.GGSD370.Query("SELECT ReloadCompanyCode, ReloadCode FROM G7ReloadTicket WHERE CompanyCode=@p0 AND TicketCode=@p1 AND PriceGroupCode=@p2 AND CashDeskModelCode=@p3 ORDER BY ReloadCode",
+                                                               CompanyCode.Value, Code.Value, PriceGroup.Code.Value, CashDeskModelCode)
+            If rs Is Nothing OrElse rs.EOF Then Return Nothing
+            Dim items As New GItemList
+            While Not rs.EOF
+                items.Add(New GItem With {.Suffix = CStr(rs.rdoColumns("ReloadCompanyCode").Value), .Code = CStr(rs.rdoColumns("ReloadCode").Value)})
+                rs.MoveNext()
+            End While
+            Return items
         End Function
 
+        Private LinkRows As GMDBResultSet
+
+        ''' <summary>The first ticket linked to this one in the price group (table G7LinkTicket).</summary>
         Public Function FindFirstLinkTicketInPG(ByVal PriceGroup As GPriceGroup, ByRef Target As GTicket, ByRef LinkType As GDeclaration.ELinkTicketType, ByVal DeleteTicket As GBBoolean, ByVal FixedTicketCode As GBBoolean, ByVal DefaultUsage As GBBoolean, ByRef ByUsage As Short, ByVal OnFreeTime As GBBoolean, ByVal Deposit As GBBoolean) As Boolean
-            Throw New NotImplementedException()
+            LinkRows = GSDControl.GGSD370.Query("SELECT * FROM G7LinkTicket WHERE CompanyCode=@p0 AND TicketCode=@p1 AND PriceGroupCode=@p2 ORDER BY LinkedCode", CompanyCode.Value, Code.Value, PriceGroup.Code.Value)
+            Return ReadLink(Target, LinkType, DeleteTicket, FixedTicketCode, DefaultUsage, ByUsage, OnFreeTime, Deposit)
         End Function
 
         Public Function FindNextLinkTicketInPG(ByRef Target As GTicket, ByRef LinkType As GDeclaration.ELinkTicketType, ByVal DeleteTicket As GBBoolean, ByVal FixedTicketCode As GBBoolean, ByVal DefaultUsage As GBBoolean, ByRef ByUsage As Short, ByVal OnFreeTime As GBBoolean, ByVal Deposit As GBBoolean) As Boolean
-            Throw New NotImplementedException()
+            If LinkRows Is Nothing Then Return False
+            LinkRows.MoveNext()
+            Return ReadLink(Target, LinkType, DeleteTicket, FixedTicketCode, DefaultUsage, ByUsage, OnFreeTime, Deposit)
+        End Function
+
+        Private Function ReadLink(ByRef Target As GTicket, ByRef LinkType As GDeclaration.ELinkTicketType, ByVal DeleteTicket As GBBoolean, ByVal FixedTicketCode As GBBoolean, ByVal DefaultUsage As GBBoolean, ByRef ByUsage As Short, ByVal OnFreeTime As GBBoolean, ByVal Deposit As GBBoolean) As Boolean
+            If LinkRows Is Nothing OrElse LinkRows.EOF Then Return False
+            Dim linked As GTicket = Load(CompanyCode.Value, CStr(LinkRows.rdoColumns("LinkedCode").Value))
+            If linked Is Nothing Then Return False
+            Target = linked
+            LinkType = CType(CInt(LinkRows.rdoColumns("LinkType").Value), GDeclaration.ELinkTicketType)
+            DeleteTicket.Value = CLng(LinkRows.rdoColumns("DeleteTicket").Value) <> 0
+            FixedTicketCode.Value = CLng(LinkRows.rdoColumns("FixedTicketCode").Value) <> 0
+            DefaultUsage.Value = CLng(LinkRows.rdoColumns("DefaultUsage").Value) <> 0
+            ByUsage = CShort(LinkRows.rdoColumns("ByUsage").Value)
+            OnFreeTime.Value = CLng(LinkRows.rdoColumns("OnFreeTime").Value) <> 0
+            Deposit.Value = CLng(LinkRows.rdoColumns("Deposit").Value) <> 0
+            Return True
         End Function
     End Class
 
@@ -125,8 +155,9 @@ Namespace GData
             Return c
         End Function
 
+        ''' <summary>The G7 ticket of a code and usage; Nothing when it does not exist.</summary>
         Public Shared Function GetTicket(ByVal PriceGroup As GCodeAndCompany, ByVal Ticket As GTicketCodeUsage) As GTicket
-            Throw New NotImplementedException()
+            Return GTicket.Load(Ticket.CompanyCode, Ticket.Code)
         End Function
     End Class
 End Namespace

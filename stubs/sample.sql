@@ -70,3 +70,17 @@ INSERT INTO GACSkiTicket VALUES (213, 113, 1, 20, 0, NULL, NULL, NULL);
 INSERT INTO GACSkiTicketCodeStandard VALUES (213, 1, 1, 0, 0, 0, 0);
 INSERT INTO G7Ticket VALUES ('RES1', 'VDAY', 'Valley day ticket', 1, 1);
 INSERT INTO G7Link (CompanyCode, TicketCode, Usage, TicketRef, ValidityRef, CustomerTypeRef) VALUES ('RES1', 'VDAY', 1, 213, 113, 1);
+-- reload tickets (GCodeType 2 reload, 3 free time) offered in price group PG1 at cash desk model CDM
+INSERT INTO GACSkiValidity VALUES (114, 'Reload days', 51, 59, 0, 0, 48, 0, 10), (115, 'Reload points', 52, 60, 0, 0, 48, 0, 10),
+  (116, 'Free time reload', 25, 26, 0, 0, 48, 0, 10), (117, 'Reload days plain', 51, 61, 0, 0, 48, 0, 10);
+INSERT INTO GACSkiTicket VALUES (250, 114, 1, 10, 2, NULL, NULL, NULL), (251, 115, 1, 10, 2, NULL, NULL, NULL), (252, 114, 2, 10, 2, NULL, NULL, NULL),
+  (253, 117, 1, 10, 2, NULL, NULL, NULL), (254, 116, 1, 10, 3, NULL, NULL, NULL);
+INSERT INTO GACSkiTicketCodeStandard VALUES (250, 2, 1, 0, 0, 0, 0), (251, 2, 1, 0, 0, 0, 0), (252, 2, 1, 0, 0, 0, 0), (254, 1, 1, 0, 0, 0, 0);
+INSERT INTO G7Ticket VALUES ('RES1', 'R5', 'Reload days', 1, 1), ('RES1', 'RP', 'Reload points', 1, 1), ('RES1', 'RC', 'Reload child days', 1, 1),
+  ('RES1', 'RN', 'Reload without standard', 1, 1), ('RES1', 'FRL', 'Free time reload', 1, 1), ('RES1', 'NOCAT', 'Free time voucher', 1, 1), ('RES1', 'NOLINK', 'Voucher', 1, 1);
+INSERT INTO G7Link (CompanyCode, TicketCode, Usage, TicketRef, ValidityRef, CustomerTypeRef) VALUES ('RES1', 'R5', 1, 250, 114, 1), ('RES1', 'RP', 1, 251, 115, 1),
+  ('RES1', 'RC', 1, 252, 114, 2), ('RES1', 'RN', 1, 253, 117, 1), ('RES1', 'FRL', 1, 254, 116, 1);
+INSERT INTO G7ReloadTicket VALUES ('RES1', 'D5', 'PG1', 'CDM', 'RES1', 'R51'), ('RES1', 'D5', 'PG1', 'CDM', 'RES1', 'RP1'), ('RES1', 'D5', 'PG1', 'CDM', 'RES1', 'RC1'),
+  ('RES1', 'D5', 'PG1', 'CDM', 'RES1', 'RN1'), ('RES1', 'D5', 'PG1', 'CDM', 'RES1', 'D51'), ('RES1', 'D5', 'PG1', 'CDM', 'RES1', 'UNK1'),
+  ('RES1', 'FREE', 'PG1', 'CDM', 'RES1', 'FRL1'), ('RES1', 'FREE', 'PG1', 'CDM', 'RES1', 'DAY1'), ('RES1', 'FREE', 'PG1', 'CDM', 'RES1', 'NOCAT1'), ('RES1', 'FREE', 'PG1', 'CDM', 'RES1', 'NOLINK1');
+INSERT INTO G7LinkTicket (CompanyCode, TicketCode, PriceGroupCode, LinkedCode) VALUES ('RES1', 'NOCAT', 'PG1', 'DAY'), ('RES1', 'NOCAT', 'PG1', 'FRL');

@@ -44,3 +44,5 @@ CREATE TABLE G7Link (CompanyCode TEXT, TicketCode TEXT, Usage INTEGER, PriceGrou
 CREATE TABLE G7Company (Code TEXT PRIMARY KEY, Name TEXT);
 CREATE TABLE G7CashDesk (CompanyCode TEXT, Code TEXT, Label TEXT);
 CREATE TABLE G7Ticket (CompanyCode TEXT, Code TEXT, Label TEXT, MinUnit INTEGER DEFAULT 1, MaxUnit INTEGER DEFAULT 1);
+CREATE TABLE G7ReloadTicket (CompanyCode TEXT, TicketCode TEXT, PriceGroupCode TEXT, CashDeskModelCode TEXT, ReloadCompanyCode TEXT, ReloadCode TEXT);
+CREATE TABLE G7LinkTicket (CompanyCode TEXT, TicketCode TEXT, PriceGroupCode TEXT, LinkedCode TEXT, LinkType INTEGER DEFAULT 1, DeleteTicket INTEGER DEFAULT 0, FixedTicketCode INTEGER DEFAULT 0, DefaultUsage INTEGER DEFAULT 0, ByUsage INTEGER DEFAULT 0, OnFreeTime INTEGER DEFAULT 0, Deposit INTEGER DEFAULT 0);
