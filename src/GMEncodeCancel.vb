@@ -455,7 +455,7 @@ Friend Class GMEncodeCancel
             For i As Integer = 0 To 4
                 If encodeMC.SDPool(i) <> 0 Then
                     c += 1
-                    For j As Integer = i To 4
+                    For j As Integer = 0 To 4
                         If encodeMC.SDPool(i) = bm.Areas(j).Pool Then
                             cFound += 1
                             Exit For

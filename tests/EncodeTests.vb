@@ -1,5 +1,6 @@
 Imports Xunit
 Imports GKDLibCS
+Imports GKDLibCS.Coding.Ski
 Imports GSDControl
 Imports GDevice
 Imports Status = GDevice.GDeclaration.ERequestStatus
@@ -62,6 +63,23 @@ Public Class EncodeTests
         Encode(area, Sale("AREA1"))
         Assert.True(Encode(area, Sale("EXT1")).Success)
         Assert.Equal({8, 2}, CType(Permissions(area).Single(), GPermissionSkiAreaLimited).Areas.Take(2).Select(Function(a) a.Days).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub AreaCreditJoinsLayerOfOtherCompanyHoldingItsPools()
+        TestDb.Fresh("INSERT INTO GACSkiTicket VALUES (221, 107, 1, 20, 0, NULL, NULL, NULL)", "INSERT INTO GACSkiTicketCodeStandard VALUES (221, 3, 1, 0, 0, 0, 0)",
+                     "INSERT INTO GACSkiValidity VALUES (118, 'Summit days', 54, 62, 0, 0, 48, 0, 10)", "INSERT INTO GACSkiMultiCredit VALUES (118, 2, 2, '0,11,0,0,0', '0,5,0,0,0', '0,20,0,0,0', '0,2,0,0,0', '0,2,0,0,0', 0, 0)",
+                     "INSERT INTO GACSkiTicket VALUES (222, 118, 1, 10, 0, NULL, NULL, NULL)", "INSERT INTO GACSkiTicketCodeStandard VALUES (222, 3, 1, 1, 0, 0, 0)",
+                     "INSERT INTO G7Link (CompanyCode, TicketCode, Usage, TicketRef, ValidityRef, CustomerTypeRef) VALUES ('RES1', 'SUM', 1, 222, 118, 1)")
+        Dim card = NewCard()
+        Cards.SkiLayer(card, 54, 54, Sub(c)
+                                         c.mm54 = {New sd_mask54_area With {.Days = 6, .Len = 5}, New sd_mask54_area With {.Days = 2, .Len = 5}, Nothing, Nothing, Nothing}
+                                         c.UpdateMask54RawData()
+                                     End Sub).CompanyNumber = 7
+        Dim reader = Written(card)
+        Assert.True(Encode(reader, Sale("SUM1")).Success)
+        Dim p = CType(Permissions(reader).Single(), GPermissionSkiAreaLimited)
+        Assert.Equal({7, 8}, {p.IssuerControlId, p.Areas(0).Days})
     End Sub
 
     <Fact>
