@@ -215,7 +215,7 @@ Namespace GSDControl
     End Class
 
     Public Class GACSkiTicket
-        Public SDInternalRef As Integer
+        Inherits GACSkiRecord
         Public ACSkiValidity_SDInternalRef As Integer
         Public ACSkiCustomerType_SDInternalRef As Integer
         Public SDEmiterDomain As Short
@@ -223,14 +223,10 @@ Namespace GSDControl
         Public TicketId As Integer?
         Public DepotTicketId As Integer?
         Public RestrictionId As Integer?
-
-        Public Function Find(ByVal Ref As Integer) As Boolean
-            Return Record.Load(Me, "SELECT * FROM GACSkiTicket WHERE SDInternalRef=@p0", Ref)
-        End Function
     End Class
 
     Public Class GACSkiValidity
-        Public SDInternalRef As Integer
+        Inherits GACSkiRecord
         Public SDLabel As New GBString
         Public SDLawControl As GDeclaration.ELawControl
         Public SDLeftCode As Byte
@@ -245,33 +241,30 @@ Namespace GSDControl
                 Return SDDeposit = GDeclaration.ESDDeposit.Yes
             End Get
         End Property
-
-        Public Function Find(ByVal Ref As Integer) As Boolean
-            Return Record.Load(Me, "SELECT * FROM GACSkiValidity WHERE SDInternalRef=@p0", Ref)
-        End Function
     End Class
 
     Public Class GACSkiCustomerType
-        Public SDInternalRef As Integer
+        Inherits GACSkiRecord
         Public SDLabel As New GBString
         Public SDRightCode As Byte
         Public SDDomainCode As Short
         Public UserType As Integer?
-
-        Public Function Find(ByVal Ref As Integer) As Boolean
-            Return Record.Load(Me, "SELECT * FROM GACSkiCustomerType WHERE SDInternalRef=@p0", Ref)
-        End Function
     End Class
 
-    ''' <summary>Base of the credit records, found by their validity's SDInternalRef in the table of the class's name.</summary>
-    Public MustInherit Class GACSkiCredit
+    ''' <summary>Base of the records found by their SDInternalRef in the table of the class's name.</summary>
+    Public MustInherit Class GACSkiRecord
         Public SDInternalRef As Integer
-        Public SDRefUnit As GDeclaration.ESDRefUnit
-        Public SDNumberOfUnit As Integer
 
         Public Function Find(ByVal Ref As Integer) As Boolean
             Return Record.Load(Me, "SELECT * FROM " & Me.GetType().Name & " WHERE SDInternalRef=@p0", Ref)
         End Function
+    End Class
+
+    ''' <summary>Base of the credit records, found by their validity's SDInternalRef.</summary>
+    Public MustInherit Class GACSkiCredit
+        Inherits GACSkiRecord
+        Public SDRefUnit As GDeclaration.ESDRefUnit
+        Public SDNumberOfUnit As Integer
     End Class
 
     Public Class GACSkiTimeCredit
@@ -319,13 +312,13 @@ Namespace GSDControl
 
     ''' <summary>The standard code record of a ticket (by the ticket's SDInternalRef).</summary>
     Public Class GACSkiTicketCodeStandard
+        Inherits GACSkiRecord
         Public Enum EStandardEndValidity
             None = 0
             eDefineValue = 1
             eExtendExistingValidity = 2
         End Enum
 
-        Public SDInternalRef As Integer
         ''' <summary>Bit 1: initial code, bit 2: expand code.</summary>
         Public CodeType As Integer
         Public EndValidity As EStandardEndValidity
@@ -345,28 +338,16 @@ Namespace GSDControl
                 Return (CodeType And 2) <> 0
             End Get
         End Property
-
-        Public Function Find(ByVal Ref As Integer) As Boolean
-            Return Record.Load(Me, "SELECT * FROM GACSkiTicketCodeStandard WHERE SDInternalRef=@p0", Ref)
-        End Function
     End Class
 
     Public Class GACSkiTicketCodeFreetime
-        Public SDInternalRef As Integer
+        Inherits GACSkiRecord
         Public SDPointCredit As Integer?
-
-        Public Function Find(ByVal Ref As Integer) As Boolean
-            Return Record.Load(Me, "SELECT * FROM GACSkiTicketCodeFreetime WHERE SDInternalRef=@p0", Ref)
-        End Function
     End Class
 
     Public Class GACSkiSection
-        Public SDInternalRef As Integer
+        Inherits GACSkiRecord
         Public SDLabel As New GBString
-
-        Public Function Find(ByVal Ref As Integer) As Boolean
-            Return Record.Load(Me, "SELECT * FROM GACSkiSection WHERE SDInternalRef=@p0", Ref)
-        End Function
     End Class
 
     Public Class GChipType
