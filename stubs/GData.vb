@@ -41,8 +41,7 @@ Namespace GData
         Public GDConfig As New GDConfigData
 
         Public Sub New()
-            Dim config As New GConfig
-            config.Init(New GBGlobal().GB.GPath & "\ini\Host.ini")
+            Dim config As GConfig = GUI.HostSettings.Load()
             CompanyCode.Value = config.ReadString("G7", "CompanyCode", "")
             GDConfig.StartDate.Value = Date.Parse(config.ReadString("Season", "Start", "2000-01-01"), Globalization.CultureInfo.InvariantCulture)
             GDConfig.EndDate.Value = Date.Parse(config.ReadString("Season", "End", "2000-01-01"), Globalization.CultureInfo.InvariantCulture)

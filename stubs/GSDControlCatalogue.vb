@@ -6,10 +6,18 @@ Namespace GSDControl
 
     ''' <summary>The host's settings of the access control (Host.ini, section [AccessControl]).</summary>
     Public Class GCommonConfig
-        Public UseBarCode As Boolean = GUI.HostSettings.Read("AccessControl", "UseBarCode", "0") = "1"
-        Public SecureMode As GDeclaration.SecureModeEnum = CType(CInt(GUI.HostSettings.Read("AccessControl", "SecureMode", "0")), GDeclaration.SecureModeEnum)
-        Public RegionId As Integer = CInt(GUI.HostSettings.Read("AccessControl", "RegionId", "0"))
-        Public SeasonUniqueNumber As Integer = CInt(GUI.HostSettings.Read("AccessControl", "SeasonUniqueNumber", "0"))
+        Public UseBarCode As Boolean
+        Public SecureMode As GDeclaration.SecureModeEnum
+        Public RegionId As Integer
+        Public SeasonUniqueNumber As Integer
+
+        Public Sub New()
+            Dim config As GConfig = GUI.HostSettings.Load()
+            UseBarCode = config.ReadString("AccessControl", "UseBarCode", "0") = "1"
+            SecureMode = CType(CInt(config.ReadString("AccessControl", "SecureMode", "0")), GDeclaration.SecureModeEnum)
+            RegionId = CInt(config.ReadString("AccessControl", "RegionId", "0"))
+            SeasonUniqueNumber = CInt(config.ReadString("AccessControl", "SeasonUniqueNumber", "0"))
+        End Sub
 
         Public Function GetSeasonUniqueNumber() As Integer
             Return SeasonUniqueNumber
@@ -130,11 +138,12 @@ Namespace GSDControl
 
         ''' <summary>Places the barcode field by the style of Host.ini ([BarCode] Style Horiz/Vert, X, Y); False without one.</summary>
         Public Shared Function SDBCPosition(ByVal Request As GDevice.GRequest, ByVal Field As GDevice.GRField) As Boolean
-            Dim style As String = GUI.HostSettings.Read("BarCode", "Style", "")
+            Dim config As GConfig = GUI.HostSettings.Load()
+            Dim style As String = config.ReadString("BarCode", "Style", "")
             If style = "" Then Return False
             Field.Style = CType([Enum].Parse(GetType(GDevice.GDeclaration.EFieldStyle), "FieldStyle_" & style), GDevice.GDeclaration.EFieldStyle)
-            Field.X = CInt(GUI.HostSettings.Read("BarCode", "X", "0"))
-            Field.Y = CInt(GUI.HostSettings.Read("BarCode", "Y", "0"))
+            Field.X = CInt(config.ReadString("BarCode", "X", "0"))
+            Field.Y = CInt(config.ReadString("BarCode", "Y", "0"))
             Return True
         End Function
     End Class

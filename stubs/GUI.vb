@@ -39,10 +39,14 @@ Namespace GUI
 
     ''' <summary>The host's own settings, stubs/ini/Host.ini beside the built assemblies.</summary>
     Friend Class HostSettings
-        Friend Shared Function Read(ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String
+        Friend Shared Function Load() As GBasic.GConfig
             Dim config As New GBasic.GConfig
             config.Init(New GBasic.GBGlobal().GB.GPath & "\ini\Host.ini")
-            Return config.ReadString(Section, Key, DefaultValue)
+            Return config
+        End Function
+
+        Friend Shared Function Read(ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String
+            Return Load().ReadString(Section, Key, DefaultValue)
         End Function
     End Class
 End Namespace
