@@ -173,12 +173,20 @@ Namespace GSDControl
             Return Execute("DELETE FROM tmp_Filter_" & GetNomTable(CompanyCode))
         End Function
 
-        ''' <summary>chid and kcnr come from CardSerialNumber "chid-kcnr"; PermissionId a_b_c gives psnr chid-a-b-c.</summary>
+        ''' <summary>chid and kcnr come from CardSerialNumber "chid-kcnr" (False for any other form); PermissionId a_b_c gives
+        ''' psnr a-b-c as EEL holds it: a and b without leading zeros, and "chid-" before it unless OCC is on and a is the RegionId.</summary>
         Public Function AddNewEntryInTmp_Filter(ByVal Filter As GRideFilter, ByVal ShowError As Boolean, ByVal CompanyCode As String) As Boolean
-            Dim card() As String = Filter.CardSerialNumber.Split("-"c)
-            Dim psnr As String = card(0) & "-" & If(Filter.PermissionId, "").Replace("_", "-")
+            Dim card() As String = If(Filter.CardSerialNumber, "").Split("-"c)
+            Dim chid, region, company As Integer
+            If card.Length <> 2 OrElse Not Integer.TryParse(card(0), chid) Then Return False
+            Dim ids() As String = If(Filter.PermissionId, "").Split("_"c)
+            Dim psnr As String = ""
+            If ids.Length = 3 AndAlso Integer.TryParse(ids(0), region) AndAlso Integer.TryParse(ids(1), company) Then
+                Dim sd As New GSDGlobal
+                psnr = If(sd.GGSDC.UseOcc AndAlso region = sd.GGSDC.CommonConfig.RegionId, "", chid & "-") & region & "-" & company & "-" & ids(2)
+            End If
             Return Execute("INSERT INTO tmp_Filter_" & GetNomTable(CompanyCode) & " VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9)",
-                           CInt(card(0)), card(1), psnr, Filter.PriceGroupCompanyCode, Filter.PriceGroupCode,
+                           chid, card(1), psnr, Filter.PriceGroupCompanyCode, Filter.PriceGroupCode,
                            Filter.TicketCompanyCode, Filter.TicketCode, Filter.Usage, Filter.Voucher, Filter.PermissionId)
         End Function
 

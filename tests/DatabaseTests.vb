@@ -18,7 +18,7 @@ Public Class DatabaseTests
     Private Shared Function Filters(ParamArray Cards() As String) As GCollectionGRideFilter
         Dim list As New GCollectionGRideFilter
         For Each c As String In Cards
-            list.Add(New GRideFilter With {.CardSerialNumber = c, .PermissionId = "5_3_1207", .TicketCode = "D5", .TicketCompanyCode = "RES1", .Usage = 1, .PriceGroupCode = "PG", .PriceGroupCompanyCode = "RES1"})
+            list.Add(New GRideFilter With {.CardSerialNumber = c, .PermissionId = "5_03_1207", .TicketCode = "D5", .TicketCompanyCode = "RES1", .Usage = 1, .PriceGroupCode = "PG", .PriceGroupCompanyCode = "RES1"})
         Next
         Return list
     End Function
@@ -30,11 +30,12 @@ Public Class DatabaseTests
         Assert.Equal({#12/1/2026#, #12/2/2026#}, perDay.Select(Function(r) r.RideDate).ToArray())
         Assert.Equal("1-4711", perDay(1).CardSerialNumber)
         Assert.Equal("D5", perDay(1).TicketCode)
-        Assert.Equal("5_3_1207", perDay(1).PermissionId)
+        Assert.Equal("5_03_1207", perDay(1).PermissionId)
         Dim combined = ac.GetRideForInvoicing("RES1", #12/1/2026#, #12/3/2026#, IRide.RideForInvoicingModeEnum.Combination, Filters("1-4711", "1-999"))
         Assert.Equal(1, combined.Count)
         Assert.Equal(#12/1/2026#, combined(1).RideDate)
         Assert.Null(ac.GetRideForInvoicing("RES1", #12/1/2026#, #12/3/2026#, IRide.RideForInvoicingModeEnum.AllDay, Nothing))
+        Assert.Null(ac.GetRideForInvoicing("RES1", #12/1/2026#, #12/3/2026#, IRide.RideForInvoicingModeEnum.AllDay, Filters("5002")))
         Assert.Equal(0, ac.GetRideForInvoicing("RES1", #12/1/2026#, #12/3/2026#, IRide.RideForInvoicingModeEnum.AllDay, New GCollectionGRideFilter).Count)
     End Sub
 
