@@ -24,7 +24,7 @@ Module Program
             request.StartValidityDate.Value = Today
             request.StopValidityDate.Value = Today.AddDays(6)
             request.RTicketsCodes.Add(New GDevice.GRTicketCode With {.TicketCode = code, .StartValidity = Today, .EndValidity = Today.AddDays(6)})
-            Dim response As GSDControl.EncodeKeycardResponseView = ac.EncodeKeycard(reader, card, request, False, False, False)
+            Dim response As GSDControl.EncodeKeycardResponseView = ac.EncodeKeycard(reader, reader.Card, request, False, False, False)
             Console.WriteLine("Sale " & code & ": " & If(response.Success, "OK", "failed") & " (" & request.Status.ToString() & If(request.StatusText <> "", ": " & request.StatusText, "") & ")")
         Next
 

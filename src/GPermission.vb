@@ -83,7 +83,7 @@ Public Class GPermissionSkiLimited
                 ' valid since".
                 If enddate > Now Then
                     Dim lapsetime As TimeSpan = enddate.Subtract(Now)
-                    msgenddate = (lapsetime.Hours).ToString("##") & ":" & (lapsetime.Minutes).ToString("##") & " ==> " & enddate.ToString("HH:mm")
+                    msgenddate = (lapsetime.Hours).ToString("00") & ":" & (lapsetime.Minutes).ToString("00") & " ==> " & enddate.ToString("HH:mm")
                 Else
                     msgenddate = FindMsg(ELabel.ELNotValidSince) & " : " & enddate.ToString
                 End If

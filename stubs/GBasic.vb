@@ -271,11 +271,21 @@ Namespace GBasic
 
     Public Class GItemList
         Inherits List(Of GItem)
+        Private ReadOnly Sorted, Unique As Boolean
 
         Public Sub New()
         End Sub
 
+        ''' <summary>Sorted keeps the items in Code order; Unique takes no second item with the same Code.</summary>
         Public Sub New(ByVal Sorted As Boolean, ByVal Unique As Boolean)
+            Me.Sorted = Sorted
+            Me.Unique = Unique
+        End Sub
+
+        Public Shadows Sub Add(ByVal Item As GItem)
+            If Unique AndAlso Exists(Function(i) i.Code = Item.Code) Then Return
+            Dim at As Integer = If(Sorted, FindIndex(Function(i) String.CompareOrdinal(i.Code, Item.Code) > 0), -1)
+            Insert(If(at < 0, Count, at), Item)
         End Sub
     End Class
 

@@ -31,7 +31,7 @@ Namespace GKDLibCS
 
     Public Enum VarLayerInternalStatus
         OK = 0
-        INVALID_VARLAYER_DATA = 1
+        INVALID_VARLAYER_DATA = 2
     End Enum
 
     Public Class Layer
@@ -44,6 +44,10 @@ Namespace GKDLibCS
         Public LayerAction As LayerActionEnum
         Public ExpiredLayerMarkedForDeletion As Boolean
         Public Data As Byte() = New Byte() {}
+
+        Friend Function MemberwiseCopy() As Layer
+            Return CType(MemberwiseClone(), Layer)
+        End Function
 
         Public Sub MarkLayerForDeletion()
             LayerAction = LayerActionEnum.Delete
@@ -81,6 +85,17 @@ Namespace GKDLibCS
             NewLayer.DataCarrier = Me
             AllLayers.Add(NewLayer)
             Return NewLayer
+        End Function
+
+        ''' <summary>A copy of the card and its layers, as a reader reads it: it holds a layer list, empty when the card is blank.</summary>
+        Friend Function Copy() As RFDataCarrier
+            Dim card As New RFDataCarrier(Descriptor) With {.LayerList = New List(Of RFLayer)}
+            For Each l As RFLayer In AllLayers
+                Dim c As RFLayer = CType(l.MemberwiseCopy(), RFLayer)
+                c.Data = CType(l.Data.Clone(), Byte())
+                card.AddLayer(c)
+            Next
+            Return card
         End Function
 
         Public Function FindSkiLayers() As List(Of RFLayer)
@@ -128,22 +143,30 @@ Namespace GKDLibCS
         Sub UpdateDataCarrier(ByVal dc As RFDataCarrier)
     End Interface
 
-    ''' <summary>The card reader (a device: a plain stand-in). The card lies in memory.</summary>
+    ''' <summary>The card reader (a device: a plain stand-in). It holds its own copy of the card in memory;
+    ''' Card reads a fresh copy of what was last written, so edits not written leave the card as it was.</summary>
     Public Class BLLDevice
         Implements IDataCarrierUpdater
 
-        Public Card As RFDataCarrier
+        Private Written As RFDataCarrier
 
         Public Sub New(ByVal Card As RFDataCarrier)
-            Me.Card = Card
+            Written = Card.Copy()
         End Sub
 
+        Public ReadOnly Property Card As RFDataCarrier
+            Get
+                Return Written.Copy()
+            End Get
+        End Property
+
         Public Function Directory() As Directory
-            Return New Directory(Card)
+            Return New Directory(Written)
         End Function
 
-        ''' <summary>Writes the card: drops the layers marked for deletion, numbers the new ones, clears the actions.</summary>
-        Public Sub UpdateDataCarrier(ByVal dc As RFDataCarrier) Implements IDataCarrierUpdater.UpdateDataCarrier
+        ''' <summary>Writes a copy of the card: drops the layers marked for deletion, numbers the new ones, clears the actions.</summary>
+        Public Sub UpdateDataCarrier(ByVal Card As RFDataCarrier) Implements IDataCarrierUpdater.UpdateDataCarrier
+            Dim dc As RFDataCarrier = Card.Copy()
             dc.AllLayers.RemoveAll(Function(l) l.LayerAction = LayerActionEnum.Delete)
             Dim nextNumber As Integer = If(dc.AllLayers.Count = 0, 0, dc.AllLayers.Max(Function(l) l.LayerNumber))
             For Each l As RFLayer In dc.AllLayers
@@ -153,11 +176,11 @@ Namespace GKDLibCS
                 End If
                 l.LayerAction = LayerActionEnum.None
             Next
-            Card = dc
+            Written = dc
         End Sub
 
         Public Sub DeleteDirectoryEntry(ByVal Entry As DirectoryEntry)
-            Card.AllLayers.RemoveAll(Function(l) l.LayerNumber = Entry.LayerNumber)
+            Written.AllLayers.RemoveAll(Function(l) l.LayerNumber = Entry.LayerNumber)
         End Sub
     End Class
 

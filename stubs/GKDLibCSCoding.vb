@@ -225,7 +225,9 @@ Namespace GKDLibCS.Coding.Ski
                 End Try
                 IsAlreadyUsed = bm.UseCounter > 0
                 If bm.BTMonth <> 0 AndAlso bm.BTDay <> 0 Then
-                    LastUseDate = New Date(ExpirationDate.Year, bm.BTMonth, bm.BTDay, bm.BTHour, bm.BTMinute, 0)
+                    ' The year in which the date exists: a 29 February not in the expiry's year lies in the year before.
+                    Dim useYear As Integer = If(bm.BTDay > Date.DaysInMonth(ExpirationDate.Year, bm.BTMonth), ExpirationDate.Year - 1, ExpirationDate.Year)
+                    LastUseDate = New Date(useYear, bm.BTMonth, bm.BTDay, bm.BTHour, bm.BTMinute, 0)
                     If LastUseDate > ExpirationDate.AddDays(1) Then LastUseDate = LastUseDate.AddYears(-1)
                 End If
                 Dim varLen As Integer = VarLength(bm.MaskNumber)

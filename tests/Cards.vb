@@ -25,6 +25,16 @@ Friend Module Cards
         Return CodeOcc.Code(Card, data, "alpine-occ-key")
     End Function
 
+    ''' <summary>An OCC layer cut short after its first fields, sealed with a good MAC of the club's key.</summary>
+    Friend Function CutOccLayer(ByVal Card As RFDataCarrier) As RFLayer
+        Dim layer = OccLayer(Card, 77, 903, OccTicketType.Day, OccUnit.Day, 3)
+        Dim body = layer.Data.Take(24).ToArray()
+        Using mac As New Security.Cryptography.HMACSHA256(Text.Encoding.UTF8.GetBytes("alpine-occ-key"))
+            layer.Data = body.Concat(mac.ComputeHash(body).Take(16)).ToArray()
+        End Using
+        Return layer
+    End Function
+
     ''' <summary>Writes the card through the stand-in reader, which numbers its layers.</summary>
     Friend Function Written(ByVal Card As RFDataCarrier) As BLLDevice
         Dim reader As New BLLDevice(Card)

@@ -135,6 +135,7 @@ Public Class EncodeTests
         Dim recycled = Encode(full, Sale("DAY1"), AutoRecycle:=True)
         Assert.True(recycled.Success AndAlso recycled.NeedRecycle)
         Assert.IsType(Of GPermissionSkiTime)(Permissions(full).Single())
+        Assert.True(Encode(New BLLDevice(NewCard()), Sale("DAY1"), AutoRecycle:=True).Success)
     End Sub
 
     <Fact>
@@ -153,7 +154,10 @@ Public Class EncodeTests
         Assert.Equal(Status.eKDStartValidDate, old.Status)
         Dim reader2 As New BLLDevice(NewCard())
         Encode(reader2, Sale("D51"))
-        Assert.False(Encode(reader2, Sale("D51", 60)).Success)
+        Dim twoCodes = Sale("D51", 2)
+        twoCodes.RTicketsCodes.Add(New GRTicketCode With {.TicketCode = "D51", .NumberOfUnit = 60, .StartValidity = Today, .EndValidity = Today.AddDays(6)})
+        Assert.False(Encode(reader2, twoCodes).Success)
+        Assert.Equal(Status.eKDSkiDaysExceed, twoCodes.Status)
         Assert.Equal(5, CType(Permissions(reader2).Single(), GPermissionSkiLimited).RemainingDays)
     End Sub
 
@@ -184,5 +188,13 @@ Public Class EncodeTests
         Assert.False(ac.CancelKeycard(child, child.Card, wrong))
         Assert.Equal(Status.eKDLevelNumberWrong, wrong.Status)
         Assert.Single(child.Card.AllLayers)
+        Dim held As New BLLDevice(NewCard())
+        Encode(held, Sale("D51"))
+        Dim notHeld = Sale("D51")
+        notHeld.RTicketsCodes.Add(New GRTicketCode With {.TicketCode = "OCCD1"})
+        Assert.False(ac.CancelKeycard(held, held.Card, notHeld))
+        Assert.Equal(Status.eKDInvalidDataCarrierStatus, notHeld.Status)
+        Encode(held, Sale("OCCD1"))
+        Assert.Equal(2, Permissions(held).Count)
     End Sub
 End Class

@@ -24,26 +24,26 @@ Public Class KeycardTests
         SkiLayer(card, 51, 51).Data(5) += CByte(1)
         SkiLayer(card, 60, 51)
         OccLayer(card, 78, 903, OccTicketType.Day, OccUnit.Day, 3)
-        Written(card)
-        Dim read = ac.GetKeycardPermissions("RES1", card)
+        CutOccLayer(card)
+        Dim read = ac.GetKeycardPermissions("RES1", Written(card).Card)
         Assert.True(read.RequestStatus.Value)
         Dim p = read.Permissions
         Assert.Equal({GetType(GPermissionSkiHour), GetType(GPermissionSkiFreetime), GetType(GPermissionSkiTime), GetType(GPermissionSkiLimited), GetType(GPermissionSkiPoint),
                       GetType(GPermissionSkiSections), GetType(GPermissionSkiAreaLimited), GetType(GPermissionOcc), GetType(GPermissionSkiUnknown), GetType(GPermissionSkiUnknown),
-                      GetType(GPermissionSkiUnknown), GetType(GPermissionSkiUnknown)}, p.Select(Function(x) x.GetType()).ToArray())
+                      GetType(GPermissionSkiUnknown), GetType(GPermissionSkiUnknown), GetType(GPermissionOcc)}, p.Select(Function(x) x.GetType()).ToArray())
         Dim days = p(3)
         Assert.Equal({"D51 5-day ticket", "Alpine (10)", "Alpine (5)", "03", "1207", "5_03_1207", "D5", "RES1", "4"},
                      {days.Label, days.DomainLabel, days.IssuerCompanyLabel, days.CashDeskCode, days.TicketNumber.ToString(), days.Id, days.TicketCode, days.IssuerG7CompanyCode, days.LayerNumber.ToString()})
         Assert.Equal({Today, Today.AddDays(2)}, {days.StartValididityDate, days.EndValidityDate})
         Assert.Equal("Remaining days", days.GetDisplayProperties()(0).Name)
         Assert.Equal({"OCCD1 OCC days", "Alpine (10)", "5_77_3001001", "03"}, {p(7).Label, p(7).DomainLabel, p(7).Id, p(7).CashDeskCode})
-        Assert.Equal({"Unknown permission", "Invalid fixed data", "Unknown mask", "Missing public key"}, p.Skip(8).Select(Function(x) x.StatusMsg).ToArray())
+        Assert.Equal({"Unknown permission", "Invalid fixed data", "Unknown mask", "Missing public key", "Invalid variable data"}, p.Skip(8).Select(Function(x) x.StatusMsg).ToArray())
+        Assert.Equal(PermissionView.StatusCodeEnum.NOK, p(12).StatusCode)
         Assert.Null(ac.GetKeycardPermissions("RES1", NewCard()))
     End Sub
 
     Private Shared Function ReadOne(ByVal Card As RFDataCarrier) As PermissionView
-        Written(Card)
-        Return GAccessControl.CurrentAccessControl.GetKeycardPermissions("RES1", Card).Permissions.Single()
+        Return GAccessControl.CurrentAccessControl.GetKeycardPermissions("RES1", Written(Card).Card).Permissions.Single()
     End Function
 
     <Fact>
@@ -72,6 +72,18 @@ Public Class KeycardTests
         Dim time = ReadOne(SkiCard(50, 50, Sub(c) c.bm.UseCounter = 1))
         Assert.False(time.IsCancelable() OrElse time.IsRefundable() OrElse time.IsReloadable())
         Assert.True(ReadOne(SkiCard(50, 50)).IsCancelable())
+
+        Dim leapDay = ReadOne(SkiCard(52, 52, Sub(c)
+                                                  c.SetExpirationDate(#1/31/2029#, False) : c.bm.BTMonth = 2 : c.bm.BTDay = 29
+                                              End Sub))
+        Assert.Equal(#2/29/2028#, leapDay.LastUseDate)
+
+        TestDb.Fresh("UPDATE GACSkiNoConsTimeCredit SET SDHourByDay = 1 WHERE SDInternalRef = 104")
+        Dim window = ReadOne(SkiCard(51, 51, Sub(c)
+                                                 c.bm.UseCounter = 1 : c.bm.BTMonth = CByte(Today.Month) : c.bm.BTDay = CByte(Today.Day)
+                                                 c.bm51.RemainingDays = 4 : c.bm51.FirstEntry = Math.Max(1, CInt(Int(Now.TimeOfDay.TotalMinutes / 10)))
+                                             End Sub))
+        Assert.Matches("^\d\d:\d\d ==> \d\d:\d\d$", window.GetDisplayProperties()(1).Value)
     End Sub
 
     <Fact>
@@ -163,7 +175,7 @@ Public Class KeycardTests
         SkiLayer(card, 51, 51)
         SkiLayer(card, 52, 52)
         Dim reader = Written(card)
-        Dim permissions = ac.GetKeycardPermissions("RES1", card).Permissions
+        Dim permissions = ac.GetKeycardPermissions("RES1", reader.Card).Permissions
         Assert.True(ac.DeletePermissionOnDataCarrier("RES1", reader, reader.Directory(), permissions(0)).Value)
         Assert.Equal({2}, reader.Card.AllLayers.Select(Function(l) l.LayerNumber).ToArray())
         Assert.True(ac.DeletePermissionOnDataCarrier("RES1", reader, reader.Directory(), permissions(0)).Value)

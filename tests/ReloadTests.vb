@@ -5,8 +5,7 @@ Public Class ReloadTests
     Private Shared Function Offered(ByVal Mask As Byte, ByVal LeftCode As Byte, ByVal TicketCode As String) As String()
         Dim card = NewCard()
         Cards.SkiLayer(card, Mask, LeftCode)
-        Written(card)
-        Dim p = GAccessControl.CurrentAccessControl.GetKeycardPermissions("RES1", card).Permissions.Single()
+        Dim p = GAccessControl.CurrentAccessControl.GetKeycardPermissions("RES1", Written(card).Card).Permissions.Single()
         Dim ticket As New GData.GTicket
         ticket.CompanyCode.Value = "RES1"
         ticket.Code.Value = TicketCode
@@ -19,7 +18,7 @@ Public Class ReloadTests
 
     <Fact>
     Public Sub ReloadTicketsOfPermission()
-        TestDb.Fresh()
+        TestDb.Fresh("INSERT INTO G7ReloadTicket VALUES ('RES1', 'FREE', 'PG1', 'CDM', 'RES1', 'FRL1')")
         Assert.Equal({"R51"}, Offered(51, 51, "D5"))
         Assert.Equal({"FRL1", "NOCAT1"}, Offered(25, 25, "FREE"))
         Assert.Null(Offered(51, 40, "D5"))
