@@ -12,6 +12,7 @@ Partial Class frmDisp
 			If Not components Is Nothing Then
 				components.Dispose()
 			End If
+			If Not BoldFont Is Nothing Then BoldFont.Dispose()
 		End If
 		MyBase.Dispose(Disposing)
 	End Sub

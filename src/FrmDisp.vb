@@ -48,14 +48,13 @@ Friend Class frmDisp
     ''' bReplace False.
     ''' </summary>
     Friend Shared Function AskReplace(ByVal dc As RFDataCarrier) As Boolean
-        Dim dlgRet As frmDisp
-
-        dlgRet = New frmDisp
-        ' Must be set before Init, which passes it to the permission lookup.
-        dlgRet.CurrentCompanyCode = GD.CompanyCode.Value
-        dlgRet.Init(dc)
-        dlgRet.ShowDialog()
-        Return dlgRet.bReplace
+        Using dlgRet As New frmDisp
+            ' Must be set before Init, which passes it to the permission lookup.
+            dlgRet.CurrentCompanyCode = GD.CompanyCode.Value
+            dlgRet.Init(dc)
+            dlgRet.ShowDialog()
+            Return dlgRet.bReplace
+        End Using
     End Function
 
     Private Sub frmDisp_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
@@ -141,7 +140,9 @@ Friend Class frmDisp
             sbPrint.AppendLine()
         Next NodeX
 
-        GUI.GGUI.PrintText(sbPrint.ToString, New System.Drawing.Font(Me.LVData.Font.Name, 10), Nothing, False)
+        Using PrintFont As New System.Drawing.Font(Me.LVData.Font.Name, 10)
+            GUI.GGUI.PrintText(sbPrint.ToString, PrintFont, Nothing, False)
+        End Using
     End Sub
 
     Private Sub cmdReplace_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdReplace.Click

@@ -102,7 +102,7 @@ Public Class GAccessControlSki370
     End Function
     Public Overrides Function GetBlockingMessage(CompanyCode As String, DatacarrierId As GSDControl.DataCarrierIdView) As String
 
-        Connect(CompanyCode)
+        If Not Connect(CompanyCode).Value Then Return String.Empty
         Return MPermission.GetBlockingMessage(CompanyCode, DatacarrierId)
 
     End Function

@@ -199,7 +199,7 @@ Friend Class GMEncodeCancel
                 occTotalDuration = 0
                 If timeCredit.SDRefUnit = GSDControl.GDeclaration.ESDRefUnit.eRuDay Then
                     occUnit = GKDLibCS.Coding.Ski.OccUnit.DayOfWeek
-                    occDuration = timeCredit.SDRefUnit
+                    occDuration = timeCredit.SDNumberOfUnit
                 Else
                     occUnit = GKDLibCS.Coding.Ski.OccUnit.None
                     occDuration = Me.CalculateDuration(timeCredit.SDRefUnit, timeCredit.SDNumberOfUnit)
@@ -1176,11 +1176,11 @@ Friend Class GMEncodeCancel
                 Return GGlobal.GD.GDConfig.StartDate.Value
             Case GKDLibCS.Coding.Ski.GKD_TIME_TYPE.KD_TIME_TYPE_Month
                 Dim dtmp As Date
-                dtmp = DateAdd(DateInterval.Year, -SDNumberOfUnit, calc_date)
+                dtmp = DateAdd(DateInterval.Month, -SDNumberOfUnit, calc_date)
                 Return DateAdd(DateInterval.Day, 1, dtmp)
             Case GKDLibCS.Coding.Ski.GKD_TIME_TYPE.KD_TIME_TYPE_Year
                 Dim dtmp As Date
-                dtmp = DateAdd(DateInterval.Month, -SDNumberOfUnit, calc_date)
+                dtmp = DateAdd(DateInterval.Year, -SDNumberOfUnit, calc_date)
                 Return DateAdd(DateInterval.Day, 1, dtmp)
             ' Unknown time types yield the null date value of GBDate.
             Case Else

@@ -843,7 +843,7 @@ Friend Class GMInventory
     If Answer.ACSkiValidity.IsOcc Then
       ' Depot ticket id is not part of this check.
       If Not Answer.ACSkiCustomerType.UserType.HasValue OrElse _
-        Not Answer.ACSkiDomainEmit.RegionId.HasValue OrElse _
+        Not Answer.ACSkiDomainTicket.RegionId.HasValue OrElse _
         Not Answer.ACSkiDomainTicket.UsageDomain.HasValue OrElse _
         Not Answer.ACSkiTicket.RestrictionId.HasValue OrElse _
         Not Answer.ACSkiTicket.TicketId.HasValue Then

@@ -59,9 +59,10 @@ Friend Class GMPermission
            Dim month As Integer = MyBarCode.ExpMonth
            Dim day As Integer = MyBarCode.ExpDay
            ' An expiry day of 0 marks a deposit ticket. The day is then replaced by the last day
-           ' of the month, so month 2 of 2024 becomes 29 February 2024.
+           ' of the month, so month 2 of 2024 becomes 29 February 2024. A month outside 1-12 keeps
+           ' day 0, which the invalid-date rule below handles.
            Dim IsDeposit As Boolean = (MyBarCode.ExpDay = 0)
-           If day = 0 Then day = DateTime.DaysInMonth(year, month)
+           If day = 0 AndAlso month >= 1 AndAlso month <= 12 Then day = DateTime.DaysInMonth(year, month)
 
            Dim P As New GPermissionSkiBarCode(SerialNumber)
            With P

@@ -15,10 +15,10 @@ Friend Class GMRide
   Private TicketCodes As New GGenericCollection(Of GTicketCodeUsage)
 
   ''' <summary>
-  ''' Shared by every instance and every company code. The first call in the process drops and
-  ''' recreates the filter table; later calls only truncate it.
+  ''' Company codes whose filter table this process has made. The first call for a company drops
+  ''' and recreates its filter table; later calls only truncate it.
   ''' </summary>
-  Private Shared CreateDone As Boolean = False
+  Private Shared CreateDone As New List(Of String)
 
   Public Sub New(ByVal AccessControl As GAccessControlSki370)
     m_AC = AccessControl
@@ -55,7 +55,7 @@ Friend Class GMRide
   Private Function InitializeTmp_Filter(ByVal RideFilters As GCollectionGRideFilter, CompanyCode As String) As Boolean
     Dim Res As Boolean = True
 
-    If CreateDone = True Then
+    If CreateDone.Contains(CompanyCode) Then
       Res = GGlobal.GGSD370.TruncateTmp_Filter(CompanyCode)
     Else
       ' The drop result is ignored, so a missing table does not stop the create. Res is still True
@@ -65,7 +65,7 @@ Friend Class GMRide
         Res = GGlobal.GGSD370.CreateTmp_Filter(CompanyCode)
       End If
 
-      CreateDone = True
+      CreateDone.Add(CompanyCode)
     End If
 
     ' Stops at the first failed insert. The remaining filters are not added and False is returned.
@@ -179,6 +179,7 @@ Friend Class GMRide
         RideViews.Add(NewVw)
         rs.MoveNext()
       End While
+      rs.Close()
       Res = True
     Else
       Res = False
@@ -266,8 +267,11 @@ Friend Class GMRide
       Return Nothing
     End If
 
-    ' A serial without '-' throws on Temp(1). Any parts after the second are ignored.
+    ' A serial without '-' returns here too. Any parts after the second are ignored.
     Temp = RideFilter.CardSerialNumber.Split(CChar("-"))
+    If Temp.Length < 2 Then
+      Return Nothing
+    End If
     CardID = Temp(0)
     CardSN = Temp(1)
 

@@ -101,8 +101,8 @@ Public Class GPermissionSkiLimited
         If Not MyBase.IsValid(currentDateHour) Then
             Return False
         End If
-        ' Any whole day left makes the pass valid. Only at zero days does it depend on today's
-        ' use and the hourly window.
+        ' Any whole day left makes the pass valid. Only at zero days does it depend on that
+        ' day's use and the hourly window.
         If Me.RemainingDays > 0 Then
             Return True
         End If
@@ -110,12 +110,12 @@ Public Class GPermissionSkiLimited
             Return False
         End If
         If Me.SDHourByDay > 0 Then
-            Dim refdate As Date = Date.Today
-            ' Date.Today is safe as the base only because IsUsedThisDay passed above, so the
-            ' first entry belongs to today. With FirstEntry 51 and SDHourByDay 4, the pass
+            Dim refdate As Date = currentDateHour.Date
+            ' The given day is safe as the base only because IsUsedThisDay passed above, so the
+            ' first entry belongs to that day. With FirstEntry 51 and SDHourByDay 4, the pass
             ' stays valid until 12:30.
             refdate = refdate.AddMinutes(FirstEntry * 10)
-            Return refdate.AddHours(SDHourByDay) > Date.Now
+            Return refdate.AddHours(SDHourByDay) > currentDateHour
         Else
             Return True
         End If

@@ -109,7 +109,7 @@ Public Class GPermissionOcc
 
     Select Case TicketPermissionType
       Case GData.GDeclaration.ETicketPermissionType.Time
-        Return (RemainingCredit > 0) Or DateTime.Today() = occdata.FirstEntry.Date.AddDays(occdata.CurrentDay)
+        Return (RemainingCredit > 0) Or dateHour.Date = occdata.FirstEntry.Date.AddDays(occdata.CurrentDay)
       Case GData.GDeclaration.ETicketPermissionType.Point
         Return (RemainingCredit > 0)
     End Select

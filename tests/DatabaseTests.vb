@@ -34,6 +34,7 @@ Public Class DatabaseTests
         Dim combined = ac.GetRideForInvoicing("RES1", #12/1/2026#, #12/3/2026#, IRide.RideForInvoicingModeEnum.Combination, Filters("1-4711", "1-999"))
         Assert.Equal(1, combined.Count)
         Assert.Equal(#12/1/2026#, combined(1).RideDate)
+        Assert.Equal(2, ac.GetRideForInvoicing("RES2", #12/1/2026#, #12/3/2026#, IRide.RideForInvoicingModeEnum.AllDay, Filters("1-4711")).Count)
         Assert.Null(ac.GetRideForInvoicing("RES1", #12/1/2026#, #12/3/2026#, IRide.RideForInvoicingModeEnum.AllDay, Nothing))
         Assert.Null(ac.GetRideForInvoicing("RES1", #12/1/2026#, #12/3/2026#, IRide.RideForInvoicingModeEnum.AllDay, Filters("5002")))
         Assert.Equal(0, ac.GetRideForInvoicing("RES1", #12/1/2026#, #12/3/2026#, IRide.RideForInvoicingModeEnum.AllDay, New GCollectionGRideFilter).Count)

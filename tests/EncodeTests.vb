@@ -84,7 +84,10 @@ Public Class EncodeTests
 
     <Fact>
     Public Sub OccDepositAndSecureModes()
-        TestDb.Fresh()
+        TestDb.Fresh("UPDATE GACSkiTimeCredit SET SDRefUnit = 2, SDNumberOfUnit = 3 WHERE SDInternalRef = 109")
+        Dim dayCredit As New BLLDevice(NewCard())
+        Assert.True(Encode(dayCredit, Sale("OCCM1")).Success)
+        Assert.Equal(3, CType(DecodeBase.Decode(dayCredit.Card.Layers(0), GOccKeyFinder.MyInstance), DecodeOcc).Data.Duration)
         Dim reader As New BLLDevice(NewCard())
         Assert.True(Encode(reader, Sale("OCCD1")).Success)
         Dim second = Sale("OCCP1")

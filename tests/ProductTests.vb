@@ -65,6 +65,8 @@ Public Class ProductTests
         Assert.Equal("0", check("OCCM", 42).ErrorCode)
         Assert.Equal({"2", "3", "4", "6", "7"}, {check("XX", 42).ErrorCode, check("HRS", 42).ErrorCode, check("D5", 99).ErrorCode, check("D5", 43).ErrorCode, check("OCCP", 42).ErrorCode})
         Assert.False(check("XX", 42).Value)
+        Assert.True(GGlobal.GGSD370.ExecuteQueryWithResultNoNbr("UPDATE GACSkiTicket SET SDEmiterDomain = 20 WHERE SDInternalRef = 209", Nothing))
+        Assert.Equal("0", check("OCCM", 42).ErrorCode)
         Assert.True(GGlobal.GGSD370.ExecuteQueryWithResultNoNbr("DELETE FROM KRE", Nothing))
         Assert.Equal("5", check("D5", 42).ErrorCode)
     End Sub
