@@ -34,7 +34,7 @@ Friend Class frmDisp
 	End Enum
 
     Private Shared Function FindMsg(ByVal label As ELabel) As String
-        Return MMessage.FindMessage(EGSDLMessages.MGSDLCoreMessages, CInt(label))
+        Return MMessage.FindMessage(EGSDLMessages.MGSDLCoreMessages, label)
     End Function
 
     Private SDetails As String

@@ -163,11 +163,11 @@ Public Class GMBarCode
         ' "5_03_1207". DecodePermissionId splits it back and needs exactly three parts, with
         ' integer second and third parts.
         Request.RTicketsCodes(1).PermissionUPID = BarcodeFindControlData.ACSkiDomainEmit.SDCompanyID.ToString & "_" & Request.CashDeskCode.Value & "_" & Request.GetControlNumber().ToString
-        Request.RTicketsCodes(1).PermissionSerialNumber = String.Format("{0}-{1}-{2}-{3}", 12, BarcodeFindControlData.ACSkiDomainEmit.SDCompanyID, CByte(Request.CashDeskCode.Value), serialNumber)
+        Request.RTicketsCodes(1).PermissionSerialNumber = String.Format("{0}-{1}-{2}-{3}", CInt(GDevice.GDeclaration.EChipType.BarCode), BarcodeFindControlData.ACSkiDomainEmit.SDCompanyID, CByte(Request.CashDeskCode.Value), serialNumber)
         Request.RTicketsCodes(1).DomainNumber = BarcodeFindControlData.ACSkiDomainEmit.SDDomainCode
         ' CreateBarcodePermissions reads this value back after the call, so it must be set before
         ' True is returned.
-        Request.SerialNumber.Value = (12).ToString & "-" & serialNumber
+        Request.SerialNumber.Value = CInt(GDevice.GDeclaration.EChipType.BarCode).ToString & "-" & serialNumber
 
         Return True
 

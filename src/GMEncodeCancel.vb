@@ -1206,10 +1206,10 @@ Friend Class GMEncodeCancel
                 If controldata.ACSkiValidity.SDLawControl = GSDControl.GDeclaration.ELawControl.eSkiPTicketMultiDay And controldata.ACSkiTicket.GCodeType = GSDControl.GDeclaration.EGCodeType.eSimple Then
                     Dim ACSkiTicketCodeStandard As New GSDControl.GACSkiTicketCodeStandard
                     With ACSkiTicketCodeStandard
-                        ' A simple 54 code whose standard has CodeType bit 2 set, bit 1 clear
-                        ' and KeepOriginalTicketCode removes its days from the host layer
-                        ' instead of deleting a layer.
-                        If .Find(controldata.ACSkiTicket.SDInternalRef) AndAlso (.CodeType And 2) <> 0 AndAlso (.CodeType And 1) = 0 AndAlso .KeepOriginalTicketCode.Value Then
+                        ' A simple 54 code whose standard is an expand code type, not an initial
+                        ' one, and keeps the original ticket code removes its days from the host
+                        ' layer instead of deleting a layer.
+                        If .Find(controldata.ACSkiTicket.SDInternalRef) AndAlso .IsCodeTypeExpand AndAlso Not .IsCodeTypeInitial AndAlso .KeepOriginalTicketCode.Value Then
                             If Not CancelExtension(dc, Request, controldata.ACSkiValidity) Then Return False
                             Continue For
                         End If

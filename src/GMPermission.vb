@@ -23,10 +23,10 @@ Friend Class GMPermission
 	Dim m_AC As GAccessControlSki370
 
        ''' <summary>
-       ''' The text is looked up in message group 7, keyed by the ELabel value.
+       ''' The text is looked up in the GMPermission message domain, keyed by the ELabel value.
        ''' </summary>
        Friend Shared Function FindMsg(ByVal num As GMPermission.ELabel) As String
-           Return GGlobal.MMessage.FindMessage(7, num)
+           Return GGlobal.MMessage.FindMessage(GGlobal.MessageDomainEnum.GMPermission, num)
        End Function
 
        ''' <summary>

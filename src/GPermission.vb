@@ -22,7 +22,7 @@ Public Class GPermissionSkiLimited
     Friend Shared Function FindMsg(num As ELabel) As String
         ' Each class passes its own first argument to FindMessage. The ELabel values are
         ' message numbers within it, so renumbering an enum member changes the text shown.
-        Return (GGlobal.MMessage.FindMessage(1, num))
+        Return GGlobal.MMessage.FindMessage(GGlobal.MessageDomainEnum.GPermissionSkiLimited, num)
     End Function
 
     Public Sub New(datacarrier As RFDataCarrier)
@@ -134,7 +134,7 @@ Public Class GPermissionSkiPoint
     End Enum
 
     Friend Shared Function FindMsg(num As ELabel) As String
-        Return (GGlobal.MMessage.FindMessage(4, num))
+        Return GGlobal.MMessage.FindMessage(GGlobal.MessageDomainEnum.GPermissionSkiPoints, num)
     End Function
 
 
@@ -213,7 +213,7 @@ Public Class GPermissionSkiSections
     End Enum
 
     Private Shared Function FindMsg(num As ELabel) As String
-        Return (GGlobal.MMessage.FindMessage(2, num))
+        Return GGlobal.MMessage.FindMessage(GGlobal.MessageDomainEnum.GPermissionSkiSections, num)
     End Function
 
 
@@ -355,7 +355,7 @@ Public Class GPermissionSkiFreetime
     End Enum
 
     Private Shared Function FindMsg(num As ELabel) As String
-        Return (GGlobal.MMessage.FindMessage(5, num))
+        Return GGlobal.MMessage.FindMessage(GGlobal.MessageDomainEnum.GPermissionSkiFreeTime, num)
     End Function
 
 
@@ -435,7 +435,7 @@ Public Class GPermissionSkiHour
     End Enum
 
     Private Shared Function FindMsg(num As ELabel) As String
-        Return (GGlobal.MMessage.FindMessage(6, num))
+        Return GGlobal.MMessage.FindMessage(GGlobal.MessageDomainEnum.GPermissionSkiHour, num)
     End Function
 
 
@@ -604,7 +604,7 @@ Public Class GPermissionSkiAreaLimited
     End Enum
 
     Private Shared Function FindMsg(num As ELabel) As String
-        Return (GGlobal.MMessage.FindMessage(3, num))
+        Return GGlobal.MMessage.FindMessage(GGlobal.MessageDomainEnum.GPermissionSkiAreaLimited, num)
     End Function
 
 
