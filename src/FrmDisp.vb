@@ -1,6 +1,5 @@
 Imports GBasic
 Imports GData
-Imports GGlobal
 Imports GKDLibCS
 
 Friend Class frmDisp

@@ -54,7 +54,6 @@ Public Class GMBarCode
         Dim StopDate As Date
         Dim ExpDay As Byte
 
-        CodeIndex = 0
         TicketCode = Request.TicketCode.Value
         ' Only the part before the first comma is looked up: "AB12,3" gives "AB12". Without a
         ' comma InStr returns 0 and the code is kept whole.

@@ -160,7 +160,7 @@ Friend Class GMEncodeCancel
         Dim standard As New GSDControl.GACSkiTicketCodeStandard
         If Not standard.Find(controlData.ACSkiTicket.SDInternalRef) Then
             Request.Status = GDevice.GDeclaration.ERequestStatus.eKDLawControlValueNotConfigured
-            Return Nothing
+            Return False
         End If
 
         ' check not yet a layer
@@ -1289,7 +1289,6 @@ Friend Class GMEncodeCancel
         End If
 
         For Each l As GKDLibCS.RFLayer In dc.AllLayers
-            Dim n As Integer = l.CompanyNumber
             If GKDLibCS.KDHelper.IsApplicationSki(l.ApplicationNumber) Then
 
                 Dim bmPermissionSkiAreaLimited As GPermissionSkiAreaLimited = TryCast(MPermission.DecodeLayer(l), GPermissionSkiAreaLimited)

@@ -18,7 +18,6 @@ Friend Class GMInventory
   ''' </summary>
   Public Function GetChipTypes(ByVal CompanyCode As String) As GBasic.GGenericCollection(Of GDevice.GDeclaration.EChipType)
     Dim chipTypes As New GSDControl.GCollectionGChipTypes()
-    Dim chipType1 As New GSDControl.GChipType()
     Dim cur As GBasic.GGenericCollection(Of GDevice.GDeclaration.EChipType)
     If (GGlobal.GGSDC.FindChipTypeByCompany(CompanyCode, chipTypes)) Then
       cur = New GGenericCollection(Of GDevice.GDeclaration.EChipType)

@@ -99,9 +99,7 @@ Friend Class GMPermission
            DecodeCommonSki370(P)
 
            Return New GSDControl.PermissionResponseView() With {
-                   .Permissions = New GSDControl.GPermissionCollection() From {
-                       CType(P, GSDControl.PermissionView)
-                   },
+                   .Permissions = New GSDControl.GPermissionCollection() From {P},
                    .RequestStatus = New GSDControl.ValidationView(True)}
 
        End Function
@@ -868,7 +866,7 @@ Friend Class GMPermission
                If AnswerFind And (Not FreeTimeCall) Then
                    'search the source ticket code for reload into the link to the destination ticket
                    If Destination.ACSkiTicket.GCodeType <> GSDControl.GDeclaration.EGCodeType.Reload OrElse
-                       Not GGlobal.GGSDC.IsReloadCompatible(Destination.ACSkiTicket, Destination.ACSkiValidity, Destination.ACSkiCustomerType, ACSkiTicketSource.SDEmiterDomain, CInt(P.LeftNumber), CInt(P.RightNumber), False) Then
+                       Not GGlobal.GGSDC.IsReloadCompatible(Destination.ACSkiTicket, Destination.ACSkiValidity, Destination.ACSkiCustomerType, ACSkiTicketSource.SDEmiterDomain, P.LeftNumber, P.RightNumber, False) Then
                        Continue For
                    End If
                    Dim TicketCodeStandardSource As New GSDControl.GACSkiTicketCodeStandard()

@@ -87,7 +87,6 @@ Friend Class GMRide
     Dim EndD As GBasic.GBDate = New GBasic.GBDate(EndDate)
     Dim rs As GMDBResultSet = Nothing
     Dim strSQL As String
-    Dim StringDate As String
     Dim NewVw As GRideView
     Dim Tfname As String
 
@@ -268,7 +267,7 @@ Friend Class GMRide
     End If
 
     ' A serial without '-' returns here too. Any parts after the second are ignored.
-    Temp = RideFilter.CardSerialNumber.Split(CChar("-"))
+    Temp = RideFilter.CardSerialNumber.Split("-"c)
     If Temp.Length < 2 Then
       Return Nothing
     End If
@@ -336,8 +335,7 @@ Friend Class GMRide
 
     If GGlobal.GGSD370.ExecuteQueryWithResultNoNbr(StrSQL, rs) Then
       ' A single GBDate is reused; SQLToVB overwrites it for each row.
-      Dim _
-        TmpDate As New GBasic.GBDate
+      Dim TmpDate As New GBasic.GBDate
 
       While Not rs.EOF
         NewVw = New GRideView
