@@ -149,7 +149,7 @@ Friend Class frmDisp
         Me.Close()
     End Sub
 
-    Private Sub frmDisplay_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
+    Private Sub frmDisp_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         With Me.TVPermissions
             If .Nodes.Count > 0 Then
                 ' Selecting the first node raises AfterSelect, which fills the property list. With

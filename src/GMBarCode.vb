@@ -144,14 +144,14 @@ Public Class GMBarCode
         ' Keeps the low 7 bits of the same program number: 200000 gives 64.
         codeInfo.NoProgHour = (NumProg Mod 128)
 
-        Dim CarBCStr As String = codeInfo.ToBarcodeString(SkiBarcode.SD_BARCODE_TYPE.SD_BARCODE_370)
+        Dim BarcodeText As String = codeInfo.ToBarcodeString(SkiBarcode.SD_BARCODE_TYPE.SD_BARCODE_370)
 
 
         Field.FieldType = GDevice.GDeclaration.EFieldType.FieldBarStd2Of5
         Field.Format = 10
         Field.AutoIncr = 0
         Field.Font = 0
-        Field.Info = CarBCStr
+        Field.Info = BarcodeText
 
         ' Positioning runs before the request is written, so a failure here leaves RTicketsCodes
         ' and SerialNumber unchanged.

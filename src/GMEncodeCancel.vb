@@ -96,15 +96,15 @@ Friend Class GMEncodeCancel
                 Ticket.PermissionSerialNumber = $"{dc.Descriptor.ChipId}-{controldata.ACSkiDomainEmit.SDCompanyID}-{CByte(Request.CashDeskCode.Value)}-{Request.GetControlNumber()}"
                 Select Case controldata.ACSkiTicket.GCodeType
                     Case GSDControl.GDeclaration.EGCodeType.eSimple
-                        Dim bDummy As Boolean = False
-                        If Not DataEncode_Standard(dc, Request, Ticket, bDummy, controldata, isBatch) Then
+                        Dim bReplaced As Boolean = False
+                        If Not DataEncode_Standard(dc, Request, Ticket, bReplaced, controldata, isBatch) Then
                             Return New GSDControl.EncodeKeycardResponseView(False, False)
                         Else ' ok
                             ' Only the first encoded code can turn a replace into a recycle
                             ' request. A replace done by a later code, or after an OCC code,
                             ' does not set bNeedRecycle.
                             If bFirstCode Then
-                                bNeedRecycle = bNeedRecycle Or bDummy ' recover bDummy status = replace
+                                bNeedRecycle = bNeedRecycle Or bReplaced
                             End If
                         End If
                     Case GSDControl.GDeclaration.EGCodeType.eExtension
@@ -396,16 +396,16 @@ Friend Class GMEncodeCancel
         Dim c As Integer = 0
         Dim n As Integer = dc.Layers.Length
         For Each L As GKDLibCS.RFLayer In dc.Layers
-            Dim i As Integer = L.ApplicationNumber
+            Dim AppNumber As Integer = L.ApplicationNumber
             Dim bMark As Boolean = False
             ' Ski layers are marked only when the decoder reports them expired and deletable,
             ' application 52 layers always, and any other application never.
-            If GKDLibCS.KDHelper.IsApplicationSki(i) Then
+            If GKDLibCS.KDHelper.IsApplicationSki(AppNumber) Then
                 Dim bm As GKDLibCS.Coding.Ski.DecodeBase = GKDLibCS.Coding.Ski.DecodeBase.Decode(L, GSDControl.GOccKeyFinder.MyInstance)
                 If bm.IsExpiredLevelThatCanBeDeleted(ActionDay) Then
                     bMark = True
                 End If
-            ElseIf i = 52 Then ' always mark ov layers
+            ElseIf AppNumber = 52 Then ' always mark ov layers
                 bMark = True
             End If
             If bMark Then

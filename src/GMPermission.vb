@@ -930,12 +930,12 @@ Friend Class GMPermission
                End If
                Dim TicketCodeTarget As String = String.Concat(TicketTarget.Code.Value, usage.ToString())
 
-               Dim ANswerFind As GSDControl.GFindControlDataSki370Answer = Nothing
+               Dim AnswerFind As GSDControl.GFindControlDataSki370Answer = Nothing
                ' The method returns True at the first linked ticket whose control data is a
                ' free-time type. It returns False when no link matches or the price group has no
                ' links.
-               If GGlobal.GGSDC.FindControlDataFromG7(Ticket.CompanyCode, New GBasic.GBString(TicketCodeTarget), B2BCustomerCode, PriceGroup.Code, Nothing, Nothing, ANswerFind) AndAlso
-                   (ANswerFind.ACSkiTicket.GCodeType = GSDControl.GDeclaration.EGCodeType.Freetime Or ANswerFind.ACSkiTicket.GCodeType = GSDControl.GDeclaration.EGCodeType.LimitedFreetime) Then
+               If GGlobal.GGSDC.FindControlDataFromG7(Ticket.CompanyCode, New GBasic.GBString(TicketCodeTarget), B2BCustomerCode, PriceGroup.Code, Nothing, Nothing, AnswerFind) AndAlso
+                   (AnswerFind.ACSkiTicket.GCodeType = GSDControl.GDeclaration.EGCodeType.Freetime Or AnswerFind.ACSkiTicket.GCodeType = GSDControl.GDeclaration.EGCodeType.LimitedFreetime) Then
                    Return True
                End If
            Loop While Ticket.FindNextLinkTicketInPG(TicketTarget, LinkTicketType, DeleteTicket, FixedTicketCode, DefaultUsage, byUsage, OnFreeTime, Deposit)

@@ -83,7 +83,7 @@ Friend Class GMRide
   Private Function GetRides(CompanyCode As String, ByVal StartDate As Date, ByVal EndDate As Date, _
                             ByVal Mode As IRide.RideForInvoicingModeEnum, ByRef RideViews As GCollectionGRideView) As Boolean
     Dim Res As Boolean
-    Dim Adr As GBasic.GBDate = New GBasic.GBDate(StartDate)
+    Dim StartD As GBasic.GBDate = New GBasic.GBDate(StartDate)
     Dim EndD As GBasic.GBDate = New GBasic.GBDate(EndDate)
     Dim rs As GMDBResultSet = Nothing
     Dim strSQL As String
@@ -111,7 +111,7 @@ Friend Class GMRide
       strSQL += " AND EEL.kcnr = " + Tfname + ".kcnr"
       strSQL += " AND EEL.psnr = " + Tfname + ".psnr"
       ' Both date bounds are inclusive.
-      strSQL += " AND EEL.date >= " + Adr.DateTimeVBtoSQL(GGlobal.GGSD370.BaseType)
+      strSQL += " AND EEL.date >= " + StartD.DateTimeVBtoSQL(GGlobal.GGSD370.BaseType)
       strSQL += " AND EEL.date <= " + EndD.DateTimeVBtoSQL(GGlobal.GGSD370.BaseType)
       strSQL += " GROUP BY convert(varchar(12), EEL.date,112), convert(varchar(12), EEL.date,103),"
       strSQL += Tfname + ".chid," + Tfname + ".kcnr, EEL.psnr, EEL.ktnr, EEL.kpnr,"
@@ -132,7 +132,7 @@ Friend Class GMRide
       strSQL += " WHERE EEL.chid = " + Tfname + ".chid"
       strSQL += " AND EEL.kcnr = " + Tfname + ".kcnr"
       strSQL += " AND EEL.psnr = " + Tfname + ".psnr"
-      strSQL += " AND EEL.date >= " + Adr.DateTimeVBtoSQL(GGlobal.GGSD370.BaseType)
+      strSQL += " AND EEL.date >= " + StartD.DateTimeVBtoSQL(GGlobal.GGSD370.BaseType)
       strSQL += " AND EEL.date <= " + EndD.DateTimeVBtoSQL(GGlobal.GGSD370.BaseType)
 
       strSQL += " GROUP BY " + Tfname + ".chid," + Tfname + ".kcnr, EEL.psnr, EEL.ktnr, EEL.kpnr,"
@@ -190,14 +190,14 @@ Friend Class GMRide
   ''' A four-part psnr drops its first part and joins the rest with '_', so "12-3-45-678" becomes
   ''' "3_45_678". Any other shape only has '-' replaced, so "3-45-678" also becomes "3_45_678".
   ''' </summary>
-  Private Function PsnrToUpid(psrn As String) As String
-    Dim parts = psrn.Split("-"c)
+  Private Function PsnrToUpid(psnr As String) As String
+    Dim parts = psnr.Split("-"c)
 
     If parts.Length = 4 Then
       Return String.Join("_", parts, 1, 3)
     End If
 
-    Return psrn.Replace("-", "_")
+    Return psnr.Replace("-", "_")
   End Function
 
   ''' <summary>
@@ -252,7 +252,7 @@ Friend Class GMRide
                                   As GCollectionGRideView
     Dim RideVws As New GCollectionGRideView()
     Dim StrSQL As String
-    Dim Adr As GBasic.GBDate = New GBasic.GBDate(StartDate)
+    Dim StartD As GBasic.GBDate = New GBasic.GBDate(StartDate)
     Dim EndD As GBasic.GBDate = New GBasic.GBDate(EndDate)
     Dim rs As GMDBResultSet = Nothing
     Dim NewVw As GRideView
@@ -329,7 +329,7 @@ Friend Class GMRide
         StrSQL += " AND EEL.psnr=" + GBasic.GBString.VBtoSQL(permissionId)
       End If
     End If
-    StrSQL += " AND EEL.date >= " + Adr.DateTimeVBtoSQL(GGlobal.GGSD370.BaseType)
+    StrSQL += " AND EEL.date >= " + StartD.DateTimeVBtoSQL(GGlobal.GGSD370.BaseType)
     StrSQL += " AND EEL.date <= " + EndD.DateTimeVBtoSQL(GGlobal.GGSD370.BaseType)
     StrSQL += " ORDER BY EEL.date, EEL.ktnr, EEL.kpnr"
 

@@ -71,12 +71,12 @@ Public Class GPermissionSkiLimited
         If Me.IsAlreadyUsed AndAlso Me.FirstEntry <> 0 Then
             ' FirstEntry counts 10-minute steps from the start of the day of LastUseDate. For
             ' example, 51 gives 08:30.
-            Dim startftime As Date = GBasic.GBDate.StartOfDay(Me.LastUseDate).AddMinutes(FirstEntry * 10)
-            Props.Add(New PermissionView.DisplayProperty(FindMsg(ELabel.ELFirstEntry), startftime.ToString()))
+            Dim startTime As Date = GBasic.GBDate.StartOfDay(Me.LastUseDate).AddMinutes(FirstEntry * 10)
+            Props.Add(New PermissionView.DisplayProperty(FindMsg(ELabel.ELFirstEntry), startTime.ToString()))
             ' SDHourByDay 0 means there is no daily time window, so only the first entry is
             ' shown.
             If SDHourByDay > 0 Then
-                Dim enddate As Date = startftime.AddHours(SDHourByDay)
+                Dim enddate As Date = startTime.AddHours(SDHourByDay)
                 Dim msgenddate As String
                 ' While the window is still open, the time left is shown as hours:minutes,
                 ' followed by the end time. Once it has closed, the end time is shown as "not

@@ -186,9 +186,9 @@ Public Class GPermissionOcc
       GMPermission.SetG7Link(Me, G7CusTyp, G7Validity)
 
       If String.IsNullOrEmpty(IssuerG7CompanyCode) = False Then
-        Dim rsl_Company = GDataProxy.GetCompany(IssuerG7CompanyCode)
-        If rsl_Company IsNot Nothing Then
-          IssuerCompanyLabel = rsl_Company.Name.Value
+        Dim IssuerCompany = GDataProxy.GetCompany(IssuerG7CompanyCode)
+        If IssuerCompany IsNot Nothing Then
+          IssuerCompanyLabel = IssuerCompany.Name.Value
         End If
       End If
     End If
